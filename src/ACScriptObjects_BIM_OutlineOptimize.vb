@@ -170,9 +170,9 @@ Imports System.Reflection
                                         If LanguageCodeShort.ToUpper.StartsWith("DE") Then
                                             ' The handle is shown in hex so the object can be
                                             ' located in the drawing.
-                                            TORTERIO.TORTERIOAcadConn.TORTERIOMessaging.MessageAdd("Raumgrenze: Typ (noch) nicht unterstützt: '" & acDBObj.GetType.Name & "' / Handle: &h" & Hex(RoomOL.Handle.Value), Nothing, TORTERIO.TORTERIOAcadConn.TORTERIOMessaging.MsgTypes.All)
+                                            TORTERIO.TORTERIOTools.TORTERIOMessaging.MessageAdd2("Raumgrenze: Typ (noch) nicht unterstützt: '" & acDBObj.GetType.Name & "' / Handle: &h" & Hex(RoomOL.Handle.Value), Nothing, TORTERIO.TORTERIOTools.TORTERIOMessaging.MsgTypes.All)
                                         Else
-                                            TORTERIO.TORTERIOAcadConn.TORTERIOMessaging.MessageAdd("Type of room border not supported (yet): '" & acDBObj.GetType.Name & "' / Handle: &h" & Hex(RoomOL.Handle.Value), Nothing, TORTERIO.TORTERIOAcadConn.TORTERIOMessaging.MsgTypes.All)
+                                            TORTERIO.TORTERIOTools.TORTERIOMessaging.MessageAdd2("Type of room border not supported (yet): '" & acDBObj.GetType.Name & "' / Handle: &h" & Hex(RoomOL.Handle.Value), Nothing, TORTERIO.TORTERIOTools.TORTERIOMessaging.MsgTypes.All)
                                         End If
                                         ' One unsupported object blocks all output. No ring is
                                         ' built, nothing is drawn, and the transaction is not
@@ -254,9 +254,9 @@ Imports System.Reflection
                             End If
                         Else
                             If LanguageCodeShort.ToUpper.StartsWith("DE") Then
-                                TORTERIO.TORTERIOAcadConn.TORTERIOMessaging.MessageAdd("Keine Raumgrenzobjekte lt. Layerfilter '" & pSourceLayer & "' gefunden.", Nothing, TORTERIO.TORTERIOAcadConn.TORTERIOMessaging.MsgTypes.All)
+                                TORTERIO.TORTERIOTools.TORTERIOMessaging.MessageAdd2("Keine Raumgrenzobjekte lt. Layerfilter '" & pSourceLayer & "' gefunden.", Nothing, TORTERIO.TORTERIOTools.TORTERIOMessaging.MsgTypes.All)
                             Else
-                                TORTERIO.TORTERIOAcadConn.TORTERIOMessaging.MessageAdd("No room outlines found based on layerfilter '" & pSourceLayer & "'.", Nothing, TORTERIO.TORTERIOAcadConn.TORTERIOMessaging.MsgTypes.All)
+                                TORTERIO.TORTERIOTools.TORTERIOMessaging.MessageAdd2("No room outlines found based on layerfilter '" & pSourceLayer & "'.", Nothing, TORTERIO.TORTERIOTools.TORTERIOMessaging.MsgTypes.All)
                             End If
                             ' Nothing was selected, so a message is logged and nothing is
                             ' committed.
@@ -276,9 +276,9 @@ Imports System.Reflection
                         End If
                     Catch ex As Exception
                         If LanguageCodeShort.ToUpper.StartsWith("DE") Then
-                            TORTERIO.TORTERIOAcadConn.TORTERIOMessaging.MessageAdd("Fehler bei Konvertierung aufgetreten.", ex, TORTERIO.TORTERIOAcadConn.TORTERIOMessaging.MsgTypes.All)
+                            TORTERIO.TORTERIOTools.TORTERIOMessaging.MessageAdd2("Fehler bei Konvertierung aufgetreten.", ex, TORTERIO.TORTERIOTools.TORTERIOMessaging.MsgTypes.All)
                         Else
-                            TORTERIO.TORTERIOAcadConn.TORTERIOMessaging.MessageAdd("Error during conversion occured.", ex, TORTERIO.TORTERIOAcadConn.TORTERIOMessaging.MsgTypes.All)
+                            TORTERIO.TORTERIOTools.TORTERIOMessaging.MessageAdd2("Error during conversion occured.", ex, TORTERIO.TORTERIOTools.TORTERIOMessaging.MsgTypes.All)
                         End If
                         ' The exception is passed to the message log, and the transaction is left
                         ' uncommitted.
@@ -288,11 +288,11 @@ Imports System.Reflection
             End Using
         Else
             If LanguageCodeShort.ToUpper.StartsWith("DE") Then
-                TORTERIO.TORTERIOAcadConn.TORTERIOMessaging.MessageAdd("Modul nicht aktiviert (" & TORTERIORegAppName & "/" & Assembly.GetExecutingAssembly.GetName.Name & ").",
-                                            Nothing, TORTERIO.TORTERIOAcadConn.TORTERIOMessaging.MsgTypes.All)
+                TORTERIO.TORTERIOTools.TORTERIOMessaging.MessageAdd2("Modul nicht aktiviert (" & TORTERIORegAppName & "/" & Assembly.GetExecutingAssembly.GetName.Name & ").",
+                                            Nothing, TORTERIO.TORTERIOTools.TORTERIOMessaging.MsgTypes.All)
             Else
-                TORTERIO.TORTERIOAcadConn.TORTERIOMessaging.MessageAdd("Module not activated (" & TORTERIORegAppName & "/" & Assembly.GetExecutingAssembly.GetName.Name & ").",
-                                            Nothing, TORTERIO.TORTERIOAcadConn.TORTERIOMessaging.MsgTypes.All)
+                TORTERIO.TORTERIOTools.TORTERIOMessaging.MessageAdd2("Module not activated (" & TORTERIORegAppName & "/" & Assembly.GetExecutingAssembly.GetName.Name & ").",
+                                            Nothing, TORTERIO.TORTERIOTools.TORTERIOMessaging.MsgTypes.All)
             End If
             functionSucceeded = False
         End If

@@ -166,9 +166,9 @@ Imports System.Reflection
                             Next
                         Else
                             If LanguageCodeShort.ToUpper.StartsWith("DE") Then
-                                TORTERIO.TORTERIOAcadConn.TORTERIOMessaging.MessageAdd("Keine Space-/Raum-Objekte in DWG vorhanden.", Nothing, TORTERIO.TORTERIOAcadConn.TORTERIOMessaging.MsgTypes.All)
+                                TORTERIO.TORTERIOTools.TORTERIOMessaging.MessageAdd2("Keine Space-/Raum-Objekte in DWG vorhanden.", Nothing, TORTERIO.TORTERIOTools.TORTERIOMessaging.MsgTypes.All)
                             Else
-                                TORTERIO.TORTERIOAcadConn.TORTERIOMessaging.MessageAdd("No Space-/Room-objects available.", Nothing, TORTERIO.TORTERIOAcadConn.TORTERIOMessaging.MsgTypes.All)
+                                TORTERIO.TORTERIOTools.TORTERIOMessaging.MessageAdd2("No Space-/Room-objects available.", Nothing, TORTERIO.TORTERIOTools.TORTERIOMessaging.MsgTypes.All)
                             End If
                             SuccessCreate = False
                         End If
@@ -184,9 +184,9 @@ Imports System.Reflection
                         End If
                     Catch ex As Exception
                         If LanguageCodeShort.ToUpper.StartsWith("DE") Then
-                            TORTERIO.TORTERIOAcadConn.TORTERIOMessaging.MessageAdd("Fehler bei Konvertierung aufgetreten.", ex, TORTERIO.TORTERIOAcadConn.TORTERIOMessaging.MsgTypes.All)
+                            TORTERIO.TORTERIOTools.TORTERIOMessaging.MessageAdd2("Fehler bei Konvertierung aufgetreten.", ex, TORTERIO.TORTERIOTools.TORTERIOMessaging.MsgTypes.All)
                         Else
-                            TORTERIO.TORTERIOAcadConn.TORTERIOMessaging.MessageAdd("Error during conversion occured.", ex, TORTERIO.TORTERIOAcadConn.TORTERIOMessaging.MsgTypes.All)
+                            TORTERIO.TORTERIOTools.TORTERIOMessaging.MessageAdd2("Error during conversion occured.", ex, TORTERIO.TORTERIOTools.TORTERIOMessaging.MsgTypes.All)
                         End If
                         functionSucceeded = False
                     End Try
@@ -194,11 +194,11 @@ Imports System.Reflection
             End Using
         Else
             If LanguageCodeShort.ToUpper.StartsWith("DE") Then
-                TORTERIO.TORTERIOAcadConn.TORTERIOMessaging.MessageAdd("Modul nicht aktiviert (" & TORTERIORegAppName & "/" & Assembly.GetExecutingAssembly.GetName.Name & ").",
-                                            Nothing, TORTERIO.TORTERIOAcadConn.TORTERIOMessaging.MsgTypes.All)
+                TORTERIO.TORTERIOTools.TORTERIOMessaging.MessageAdd2("Modul nicht aktiviert (" & TORTERIORegAppName & "/" & Assembly.GetExecutingAssembly.GetName.Name & ").",
+                                            Nothing, TORTERIO.TORTERIOTools.TORTERIOMessaging.MsgTypes.All)
             Else
-                TORTERIO.TORTERIOAcadConn.TORTERIOMessaging.MessageAdd("Module not activated (" & TORTERIORegAppName & "/" & Assembly.GetExecutingAssembly.GetName.Name & ").",
-                                            Nothing, TORTERIO.TORTERIOAcadConn.TORTERIOMessaging.MsgTypes.All)
+                TORTERIO.TORTERIOTools.TORTERIOMessaging.MessageAdd2("Module not activated (" & TORTERIORegAppName & "/" & Assembly.GetExecutingAssembly.GetName.Name & ").",
+                                            Nothing, TORTERIO.TORTERIOTools.TORTERIOMessaging.MsgTypes.All)
             End If
             functionSucceeded = False
         End If
