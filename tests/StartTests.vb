@@ -1,6 +1,3 @@
-Imports System.Globalization
-Imports System.Threading
-
 Public Class StartTests
     Private Shared Function RunCommand(name As String) As String
         NewDrawing()
@@ -21,13 +18,7 @@ Public Class StartTests
 
     <Fact>
     Public Sub Command_UnderGermanCulture_RefusesInGerman()
-        Dim tOld As CultureInfo = Thread.CurrentThread.CurrentUICulture
-        Thread.CurrentThread.CurrentUICulture = New CultureInfo("de-DE")
-        Try
-            Assert.Contains("Modul nicht aktiviert (CBox_Advanced/TORTERIOCBox).", RunCommand("AcScriptObjects_BIM_OutlineOptimize"))
-        Finally
-            Thread.CurrentThread.CurrentUICulture = tOld
-        End Try
+        WithCulture("de-DE", Sub() Assert.Contains("Modul nicht aktiviert (CBox_Advanced/TORTERIOCBox).", RunCommand("AcScriptObjects_BIM_OutlineOptimize")))
     End Sub
 
     Private Shared Function CommandLineResult(work As Func(Of Boolean)) As Boolean

@@ -1,3 +1,5 @@
+Imports Teigha.DatabaseServices
+Imports Teigha.Geometry
 Imports Bricscad.ApplicationServices
 
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
@@ -19,4 +21,49 @@ Friend Module TestDrawing
         End Try
         Return tOut.ToString
     End Function
+End Module
+
+''' <summary>Builds the drawings that the tests use.</summary>
+Friend Module TestBuilder
+    Friend Function ModelSpace(tr As Transaction, db As Database) As BlockTableRecord
+        Return TORTERIO.TORTERIOAcadConn.TORTERIOAcTools.getModelSpace(tr, db, OpenMode.ForWrite)
+    End Function
+
+    Friend Function Append(Of T As Entity)(tr As Transaction, db As Database, ent As T) As T
+        ModelSpace(tr, db).AppendEntity(ent)
+        tr.AddNewlyCreatedDBObject(ent, True)
+        Return ent
+    End Function
+
+    ''' <summary>A box solid from (x, y, z) with the sizes given.</summary>
+    Friend Function AddBox(tr As Transaction, db As Database, x As Double, y As Double, z As Double, dx As Double, dy As Double, dz As Double) As Solid3d
+        Dim tSolid As New Solid3d
+        tSolid.CreateBox(dx, dy, dz)
+        tSolid.TransformBy(Matrix3d.Displacement(New Vector3d(x + dx / 2, y + dy / 2, z + dz / 2)))
+        Return Append(tr, db, tSolid)
+    End Function
+
+    ''' <summary>A box solid classified as BIM space with its room data.</summary>
+    Friend Function AddSpace(tr As Transaction, db As Database, x As Double, y As Double, dx As Double, dy As Double, number As String, name As String, description As String, Optional z As Double = 0) As Solid3d
+        Dim tSolid As Solid3d = AddBox(tr, db, x, y, z, dx, dy, 3)
+        Bricscad.Bim.BIMClassification.ClassifyAs(tSolid.ObjectId, Bricscad.Bim.BimTypeElement.BimSpace)
+        Dim tRoom As New Bricscad.Bim.BIMRoom(tSolid.ObjectId) With {.RoomNumber = number, .RoomName = name, .Description = description}
+        Return tSolid
+    End Function
+
+    ''' <summary>Attaches the drawing Xdb once, displaced by Offset, to the active drawing.</summary>
+    Friend Sub AttachOnce(tr As Transaction, db As Database, xdb As Database, fileName As String, offset As Vector3d)
+        xdb.SaveAs(fileName)
+        Append(tr, db, New BlockReference(Point3d.Origin + offset, db.AttachXref(fileName, IO.Path.GetFileNameWithoutExtension(fileName))))
+    End Sub
+
+    Friend Sub WithCulture(name As String, work As Action)
+        Dim tOld As Globalization.CultureInfo = Threading.Thread.CurrentThread.CurrentUICulture
+        Threading.Thread.CurrentThread.CurrentUICulture = New Globalization.CultureInfo(name)
+        Try
+            work()
+        Finally
+            Threading.Thread.CurrentThread.CurrentUICulture = tOld
+        End Try
+    End Sub
 End Module
