@@ -695,9 +695,10 @@ Public Class CBoxBimBaseFunctions
         End Function
         Private Function getAngDiff(ByVal AngRad1 As Double, ByVal AngRad2 As Double) As Double
             Dim tAngDiff As Double = Math.Abs(AngRad1 - AngRad2)
-            ' For example, 0.1 and 6.2 give 6.1.
-            If tAngDiff >= PI2 Then
-                tAngDiff = Math.Abs(tAngDiff - PI2)
+            ' Directions lie in [0, 2π), so a difference over π is measured the short way round:
+            ' 0.1 and 6.2 give 2π - 6.1, about 0.18.
+            If tAngDiff > Math.PI Then
+                tAngDiff = PI2 - tAngDiff
             End If
 
             Return tAngDiff

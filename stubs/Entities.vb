@@ -259,6 +259,14 @@ Namespace Teigha.DatabaseServices
             pLoop = loopPoints.ToList
             If SignedArea(pLoop) < 0 Then pLoop.Reverse()
         End Sub
+        ''' <summary>One region per closed polyline among Curves.</summary>
+        Public Shared Function CreateFromCurves(curves As DBObjectCollection) As DBObjectCollection
+            Dim tRegions As New DBObjectCollection
+            For Each tPl As Polyline In curves.OfType(Of Polyline).Where(Function(p) p.Closed)
+                tRegions.Add(New Region(tPl.Points.Take(tPl.NumberOfVertices)))
+            Next
+            Return tRegions
+        End Function
         Friend Shared Function SignedArea(pts As List(Of Point3d)) As Double
             Dim tSum As Double = 0
             For ii As Integer = 0 To pts.Count - 1
