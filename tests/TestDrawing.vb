@@ -57,6 +57,10 @@ Friend Module TestBuilder
         Append(tr, db, New BlockReference(Point3d.Origin + offset, db.AttachXref(fileName, IO.Path.GetFileNameWithoutExtension(fileName))))
     End Sub
 
+    Friend Sub AssertAt(expected As Point3d, actual As Point3d)
+        Assert.True(expected.DistanceTo(actual) < 0.000000001, "expected " & expected.ToString & ", got " & actual.ToString)
+    End Sub
+
     Friend Sub WithCulture(name As String, work As Action)
         Dim tOld As Globalization.CultureInfo = Threading.Thread.CurrentThread.CurrentUICulture
         Threading.Thread.CurrentThread.CurrentUICulture = New Globalization.CultureInfo(name)
