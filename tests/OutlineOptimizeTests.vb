@@ -144,15 +144,6 @@ Public Class OutlineOptimizeTests
         Assert.Equal("A-WALL", tFunc.DestLayer)
         Assert.Equal(0.25, tFunc.MaxDistToClean)
         Assert.Equal("", tFunc.missingBaseSoftwareName)
-        WithCulture("de-DE", Sub()
-                                 Assert.Equal("BIM-Raum Außengrenze optimieren/segmentieren", tFunc.AcScriptItemName)
-                                 Assert.StartsWith("BIM-Diverses: ", tFunc.AcScriptItemDescription)
-                                 Assert.StartsWith("Diese Funktion", tFunc.AcScriptItemDescriptionsLong)
-                             End Sub)
-        WithCulture("en-US", Sub()
-                                 Assert.Equal("BIM-Space-Outline optimize/segment", tFunc.AcScriptItemName_DISPLAY)
-                                 Assert.StartsWith("BIM-Miscellaneous: ", tFunc.AcScriptItemDescription)
-                                 Assert.StartsWith("This function", tFunc.AcScriptItemDescriptionsLong)
-                             End Sub)
+        AssertNames(tFunc, "BIM-Raum Außengrenze optimieren/segmentieren", "BIM-Space-Outline optimize/segment")
     End Sub
 End Class

@@ -197,15 +197,6 @@ Public Class OutlineSegmentsToSectionsTests
         Assert.Equal("VIEWS", tFunc.DestLayer)
         Assert.Equal({0.2, 0.15, 0.8, 0.6}, {tFunc.DistTo3DObjectsAI, tFunc.DistTo3DObjectsAO, tFunc.DistTo3DObjectsBI, tFunc.DistTo3DObjectsBO})
         Assert.Equal("BricsCAD BIM or Ultimate", tFunc.missingBaseSoftwareName)
-        WithCulture("de-AT", Sub()
-                                 Assert.Equal("BIM-Raum Wandansichten", tFunc.AcScriptItemName)
-                                 Assert.StartsWith("BIM-Diverses: ", tFunc.AcScriptItemDescription)
-                                 Assert.StartsWith("Diese Funktion", tFunc.AcScriptItemDescriptionsLong)
-                             End Sub)
-        WithCulture("fr-FR", Sub()
-                                 Assert.Equal("BIM-Space to Section/Views", tFunc.AcScriptItemName_DISPLAY)
-                                 Assert.StartsWith("BIM-Miscellaneous: ", tFunc.AcScriptItemDescription)
-                                 Assert.StartsWith("This function", tFunc.AcScriptItemDescriptionsLong)
-                             End Sub)
+        AssertNames(tFunc, "BIM-Raum Wandansichten", "BIM-Space to Section/Views")
     End Sub
 End Class

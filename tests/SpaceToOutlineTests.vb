@@ -108,15 +108,6 @@ Public Class SpaceToOutlineTests
         Assert.Equal("A-ROOM", tFunc.DestLayer)
         Assert.Equal("Sto*;Bath", tFunc.FilterExcludeRoomDateName)
         Assert.Equal("BricsCAD BIM or Ultimate", tFunc.missingBaseSoftwareName)
-        WithCulture("de-DE", Sub()
-                                 Assert.Equal("BIM-Raum Außengrenze zu Polylinie/Region", tFunc.AcScriptItemName)
-                                 Assert.StartsWith("BIM-Diverses: ", tFunc.AcScriptItemDescription)
-                                 Assert.StartsWith("Diese Funktion", tFunc.AcScriptItemDescriptionsLong)
-                             End Sub)
-        WithCulture("en-GB", Sub()
-                                 Assert.Equal("BIM-Space Outline to Polyline/Region", tFunc.AcScriptItemName_DISPLAY)
-                                 Assert.StartsWith("BIM-Miscellaneous: ", tFunc.AcScriptItemDescription)
-                                 Assert.StartsWith("This function", tFunc.AcScriptItemDescriptionsLong)
-                             End Sub)
+        AssertNames(tFunc, "BIM-Raum Außengrenze zu Polylinie/Region", "BIM-Space Outline to Polyline/Region")
     End Sub
 End Class

@@ -61,6 +61,18 @@ Friend Module TestBuilder
         Assert.True(expected.DistanceTo(actual) < 0.000000001, "expected " & expected.ToString & ", got " & actual.ToString)
     End Sub
 
+    ''' <summary>The function's names and descriptions under a German and an English user interface.</summary>
+    Friend Sub AssertNames(func As CBoxBase, german As String, english As String)
+        For Each tCase As String() In {New String() {"de-DE", german, "BIM-Diverses", "Diese Funktion"}, New String() {"en-US", english, "BIM-Miscellaneous", "This function"}}
+            WithCulture(tCase(0), Sub()
+                                      Assert.Equal(tCase(1), func.AcScriptItemName)
+                                      Assert.Equal(tCase(1), func.AcScriptItemName_DISPLAY)
+                                      Assert.Equal(tCase(2) & ": " & vbCrLf & tCase(1), func.AcScriptItemDescription)
+                                      Assert.StartsWith(tCase(3), func.AcScriptItemDescriptionsLong)
+                                  End Sub)
+        Next
+    End Sub
+
     Friend Sub WithCulture(name As String, work As Action)
         Dim tOld As Globalization.CultureInfo = Threading.Thread.CurrentThread.CurrentUICulture
         Threading.Thread.CurrentThread.CurrentUICulture = New Globalization.CultureInfo(name)
