@@ -131,8 +131,9 @@ Namespace Bricscad.Bim
     ''' <summary>The room data of a space; its area is the space solid's footprint, 0 for what is no space.</summary>
     Public Class BIMRoom
         Private ReadOnly pObj As DBObject
+        ''' <summary>The room data of the object; a null id stands for no object, so for no space.</summary>
         Public Sub New(id As ObjectId)
-            pObj = id.Open(OpenMode.ForRead)
+            If Not id.IsNull Then pObj = id.Open(OpenMode.ForRead)
         End Sub
         Public Property RoomName As String
             Get
