@@ -9,11 +9,12 @@ Public Class OutlineSegmentsToSectionsTests
     ''' <summary>
     ''' What executeFunction does after the licence check, up to the views: the picked point, the solids
     ''' (with xref solids), the section lines assigned to their rooms, and each solid sorted into band A
-    ''' or B of each line. Returns the rooms, or Nothing where a step stops the run.
+    ''' or B of each line, the point typed as "0,10". Returns the rooms, or Nothing where a step stops the run.
     ''' </summary>
     Private Shared Function CollectBehindCheck(doc As Document, tr As Transaction, func As AcScriptObjects_BIM_OutlineSegmentsToSections, ByRef solids As List(Of Solid)) As Dictionary(Of String, Room)
-        Dim tPick As Point3d
-        If Not TORTERIOAcTools.getPoint(doc.Editor, "Startpunkt zeigen: ", tPick) Then Return Nothing
+        Dim tPick As Point3d, tPicked As Boolean
+        CommandLine(Sub() tPicked = TORTERIOAcTools.getPoint(doc.Editor, "Startpunkt zeigen: ", tPick), "0,10")
+        If Not tPicked Then Return Nothing
         Dim tLayers As String = If(String.IsNullOrWhiteSpace(func.SourceLayer_Solids), "*", func.SourceLayer_Solids.Replace(";", ","))
         Dim tIds = TORTERIOAcTools.getSelectionSet(doc.Editor, tLayers, True, False, "").GetObjectIds
         solids = If(func.SearchXRefsSOLID, CBoxBimBaseFunctions.getObjectsFromXRef_3DSOLIDS(doc, tr, tLayers.Split(","c)), New List(Of Solid))
@@ -108,8 +109,7 @@ Public Class OutlineSegmentsToSectionsTests
         Using tr As Transaction = tDoc.Database.TransactionManager.StartTransaction
             BuildRoom(tr, tDoc.Database)
             Dim tSolids As List(Of Solid) = Nothing
-            Dim tRooms As Dictionary(Of String, Room) = Nothing
-            CommandLine(Sub() tRooms = CollectBehindCheck(tDoc, tr, New AcScriptObjects_BIM_OutlineSegmentsToSections With {.SearchXRefsSOLID = True}, tSolids), "0,10")
+            Dim tRooms = CollectBehindCheck(tDoc, tr, New AcScriptObjects_BIM_OutlineSegmentsToSections With {.SearchXRefsSOLID = True}, tSolids)
 
             Dim tLines = tRooms.Values.Single.SectionLines
             Assert.Equal({"0,0>0,4", "0,4>5,4", "5,4>5,0", "5,0>0,0"}, tLines.Select(Function(l) l.SegStartPoint.X & "," & l.SegStartPoint.Y & ">" & l.SegEndPoint.X & "," & l.SegEndPoint.Y))
@@ -132,8 +132,7 @@ Public Class OutlineSegmentsToSectionsTests
         Using tr As Transaction = db.TransactionManager.StartTransaction
             BuildRoom(tr, db)
             Dim tSolids As List(Of Solid) = Nothing
-            Dim tRooms As Dictionary(Of String, Room) = Nothing
-            CommandLine(Sub() tRooms = CollectBehindCheck(tDoc, tr, New AcScriptObjects_BIM_OutlineSegmentsToSections, tSolids), "0,10")
+            Dim tRooms = CollectBehindCheck(tDoc, tr, New AcScriptObjects_BIM_OutlineSegmentsToSections, tSolids)
             Dim tOffice As Room = tRooms.Values.Single
             Dim tWall = tOffice.SectionLines(3)
             ' executeFunction's order: the band's solids first, then the room's heights
@@ -181,8 +180,7 @@ Public Class OutlineSegmentsToSectionsTests
             BuildRoom(tr, tDoc.Database)
             AddBox(tr, tDoc.Database, -0.1, 1.9, 0, 0.2, 0.2, 1)
             Dim tSolids As List(Of Solid) = Nothing
-            Dim tRooms As Dictionary(Of String, Room) = Nothing
-            CommandLine(Sub() tRooms = CollectBehindCheck(tDoc, tr, New AcScriptObjects_BIM_OutlineSegmentsToSections, tSolids), "0,10")
+            Dim tRooms = CollectBehindCheck(tDoc, tr, New AcScriptObjects_BIM_OutlineSegmentsToSections, tSolids)
             Dim tLeftWall = tRooms.Values.Single.SectionLines(0)
             Assert.Null(tLeftWall.SolidObjsToViewA)
             Assert.Equal({"0,2"}, Centres(tLeftWall.SolidObjsToViewB))
