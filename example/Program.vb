@@ -8,6 +8,8 @@ Module Program
             Console.Error.WriteLine("usage: mono Example.exe <command name>")
             Return 2
         End If
+        ' The host's command line shows any text, umlauts too, whatever the system locale's charset.
+        Console.OutputEncoding = New Text.UTF8Encoding(False)
         Bricscad.ApplicationServices.Application.DocumentManager.Add("")
         Dim tStart As Type = GetType(TORTERIO.CBox.CBoxCommands)
         Dim tCommand = tStart.GetMethods.FirstOrDefault(Function(m) m.GetCustomAttributes(GetType(Teigha.Runtime.CommandMethodAttribute), False).

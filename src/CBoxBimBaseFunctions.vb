@@ -1063,9 +1063,9 @@ Public Class CBoxBimBaseFunctions
                         tSolids.Add(tSol.get3DSolid)
                     Next
                 End If
-                ' Adds the room's solid, read on first use. The B collection never includes the
-                ' room solid.
-                tSolids.Add(pRoomObj.get3DSolid)
+                ' Adds the room's cached pSolid directly; it is set only once the room's
+                ' get3DSolid has run. The B collection never includes the room solid.
+                tSolids.Add(pRoomObj.pSolid)
                 Return tSolids
             End Get
         End Property

@@ -22,8 +22,20 @@ Public Class CBoxCommands
         runFunction(New AcScriptObjects_BIM_OutlineSegmentsToSections)
     End Sub
 
-    ''' <summary>Initialises the function with the plug-in's folder and executes it; its result.</summary>
+    ''' <summary>
+    ''' Initialises the function with the plug-in's folder and executes it; its result. Where the host
+    ''' lacks the edition the function needs, says so and runs nothing.
+    ''' </summary>
     Friend Shared Function runFunction(ByVal CBoxFunction As CBoxBase) As Boolean
+        Dim tMissing As String = CBoxFunction.missingBaseSoftwareName
+        If tMissing <> "" Then
+            If CBoxBase.LanguageCodeShort.StartsWith("DE") Then
+                TORTERIO.TORTERIOTools.TORTERIOMessaging.MessageAdd2("Funktion benötigt " & tMissing & ".")
+            Else
+                TORTERIO.TORTERIOTools.TORTERIOMessaging.MessageAdd2("Function needs " & tMissing & ".")
+            End If
+            Return False
+        End If
         Dim tPath As String = IO.Path.GetDirectoryName(Reflection.Assembly.GetExecutingAssembly.Location)
         Return CBoxFunction.initAssembly(tPath) AndAlso CBoxFunction.executeFunction(Application.DocumentManager.MdiActiveDocument)
     End Function

@@ -323,14 +323,6 @@ Namespace Teigha.DatabaseServices
             If value.Database Is Nothing Then pDatabase.AddObject(value)
             Return value.ObjectId
         End Function
-        Public Function Contains(key As String) As Boolean
-            Return pItems.ContainsKey(key) AndAlso Not pItems(key).IsErased
-        End Function
-        Public ReadOnly Property Count As Integer
-            Get
-                Return pItems.Values.Where(Function(o) Not o.IsErased).Count
-            End Get
-        End Property
     End Class
 
     Public Class Group
@@ -340,9 +332,6 @@ Namespace Teigha.DatabaseServices
         Public Sub Append(id As ObjectId)
             pIds.Add(id)
         End Sub
-        Public Function GetAllEntityIds() As ObjectId()
-            Return pIds.Where(Function(i) Not i.IsErased).ToArray
-        End Function
     End Class
 
     ''' <summary>A drawing in memory: block table with model space, layer "0" as CLAYER, regapp table, groups.</summary>
@@ -413,10 +402,16 @@ Namespace Teigha.DatabaseServices
             Filename = fileName
             pSaved(fileName) = Me
         End Sub
-        ''' <summary>Attaches a drawing saved in memory as block BlockName; insert it with a BlockReference.</summary>
+        ''' <summary>
+        ''' Attaches a drawing saved in memory as block BlockName; insert it with a BlockReference. As in
+        ''' the host, its layers but "0" take the xref-dependent name BlockName|Layer.
+        ''' </summary>
         Public Function AttachXref(fileName As String, blockName As String) As ObjectId
             Dim tXDb As Database = Nothing
             If Not pSaved.TryGetValue(fileName, tXDb) Then Throw New IO.FileNotFoundException(fileName)
+            For Each tLayer As SymbolTableRecord In tXDb.LayerTable.pRecords.Where(Function(r) r.Name <> "0")
+                tLayer.Name = blockName & "|" & tLayer.Name
+            Next
             Return BlockTable.Add(New BlockTableRecord With {.Name = blockName, .pXrefDatabase = tXDb})
         End Function
         Public Sub Dispose() Implements IDisposable.Dispose

@@ -313,13 +313,6 @@ Namespace Teigha.DatabaseServices
                 New Point3d(xLen / 2, yLen / 2, -zLen / 2), New Point3d(-xLen / 2, yLen / 2, -zLen / 2)}
             pHeight = New Vector3d(0, 0, zLen)
         End Sub
-        ''' <summary>Sweeps the region's loop up by Height; a taper is not kept.</summary>
-        Public Sub Extrude(reg As Region, height As Double, taperAngle As Double)
-            Dim tLines As New DBObjectCollection
-            reg.Explode(tLines)
-            pLoop = tLines.Cast(Of Line).Select(Function(l) l.StartPoint).ToList
-            pHeight = New Vector3d(0, 0, height)
-        End Sub
         ''' <summary>The footprint's area, as seen from above.</summary>
         Friend ReadOnly Property FootprintArea As Double
             Get
@@ -466,12 +459,10 @@ Namespace Teigha.DatabaseServices
         Private ReadOnly pHeights As New Dictionary(Of SectionHeight, Double)
         Private ReadOnly pSettings As New SectionSettings
         Public Property State As SectionState = SectionState.Plane
-        Public ReadOnly Property VerticalDirection As Vector3d
         Friend Overrides ReadOnly Property DxfName As String = "SECTIONOBJECT"
 
         Public Sub New(points As Point3dCollection, verticalDirection As Vector3d)
             pVerts = points.ToList
-            Me.VerticalDirection = verticalDirection
         End Sub
         Public Sub SetHeight(kind As SectionHeight, value As Double)
             pHeights(kind) = value

@@ -207,9 +207,6 @@ Namespace Teigha.Geometry
                 Return (tRef - Normal * tRef.DotProduct(Normal)).GetNormal
             End Get
         End Property
-        Friend Function Project(p As Point3d) As Point3d
-            Return p - Normal * PointOnPlane.GetVectorTo(p).DotProduct(Normal)
-        End Function
     End Class
 
     Public Class Point3dCollection

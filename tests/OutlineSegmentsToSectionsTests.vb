@@ -135,11 +135,12 @@ Public Class OutlineSegmentsToSectionsTests
             Dim tRooms = CollectBehindCheck(tDoc, tr, New AcScriptObjects_BIM_OutlineSegmentsToSections, tSolids)
             Dim tOffice As Room = tRooms.Values.Single
             Dim tWall = tOffice.SectionLines(3)
-            ' executeFunction's order: the band's solids first, then the room's heights
+            ' executeFunction's order: the room's heights first (they cache its solid), then the band's solids
+            Dim tZmin As Double = tOffice.Zmin, tZmax As Double = tOffice.Zmax
             Dim tBandA As DBObjectCollection = tWall.getSolidsA
             tBandA.Add(tSolids.Single(Function(s) s.ExtentsCenterZ0.Y = -2).get3DSolid)
             Dim tMs As BlockTableRecord = ModelSpace(tr, db)
-            Dim tItems = CBoxBimBaseFunctions.TORTERIOSection.createSectionItems(tr, tMs, tWall.SegStartPoint, tWall.SegEndPoint, tOffice.Zmin, tOffice.Zmax, 0.1, 0.1, tBandA, False)
+            Dim tItems = CBoxBimBaseFunctions.TORTERIOSection.createSectionItems(tr, tMs, tWall.SegStartPoint, tWall.SegEndPoint, tZmin, tZmax, 0.1, 0.1, tBandA, False)
 
             Assert.Equal({"0", "0", "0", "0", "ELEC", "ELEC", "ELEC", "ELEC"}, tItems.Cast(Of Line).Select(Function(l) l.Layer).OrderBy(Function(n) n))
             Dim tSocketView As New Extents3d

@@ -7,18 +7,20 @@ Public Class StartTests
     End Function
 
     <Theory>
-    <InlineData("AcScriptObjects_BIM_SpaceToOutline")>
-    <InlineData("AcScriptObjects_BIM_OutlineOptimize")>
-    <InlineData("AcScriptObjects_BIM_OutlineSegmentsToSections")>
-    Public Sub Command_WithoutActivation_IsRefused(name As String)
-        Assert.Contains("Module not activated (CBox_Advanced/TORTERIOCBox).", RunCommand(name))
+    <InlineData("AcScriptObjects_BIM_SpaceToOutline", "Function needs BricsCAD BIM or Ultimate.")>
+    <InlineData("AcScriptObjects_BIM_OutlineOptimize", "Module not activated (CBox_Advanced/TORTERIOCBox).")>
+    <InlineData("AcScriptObjects_BIM_OutlineSegmentsToSections", "Function needs BricsCAD BIM or Ultimate.")>
+    Public Sub Command_OnRefusingHost_IsRefused(name As String, refusal As String)
+        Assert.Equal(refusal, RunCommand(name).Trim)
         Dim tFunction As CBoxBase = CType(Activator.CreateInstance(GetType(CBoxBase).Assembly.GetType("TORTERIO.CBox." & name)), CBoxBase)
         Assert.False(CommandLineResult(Function() CBoxCommands.runFunction(tFunction)))
     End Sub
 
-    <Fact>
-    Public Sub Command_UnderGermanCulture_RefusesInGerman()
-        WithCulture("de-DE", Sub() Assert.Contains("Modul nicht aktiviert (CBox_Advanced/TORTERIOCBox).", RunCommand("AcScriptObjects_BIM_OutlineOptimize")))
+    <Theory>
+    <InlineData("AcScriptObjects_BIM_SpaceToOutline", "Funktion benötigt BricsCAD BIM or Ultimate.")>
+    <InlineData("AcScriptObjects_BIM_OutlineOptimize", "Modul nicht aktiviert (CBox_Advanced/TORTERIOCBox).")>
+    Public Sub Command_UnderGermanCulture_RefusesInGerman(name As String, refusal As String)
+        WithCulture("de-DE", Sub() Assert.Equal(refusal, RunCommand(name).Trim))
     End Sub
 
     Private Shared Function CommandLineResult(work As Func(Of Boolean)) As Boolean
