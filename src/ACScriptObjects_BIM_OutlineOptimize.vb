@@ -223,8 +223,9 @@ Imports System.Reflection
                                     Dim SegIsHandledOverflow As Boolean = False
                                     ' Follows SegmentNext around the ring, wrapping over the
                                     ' closing segment, and stops at the first segment already
-                                    ' flagged pSegIsHandled. This only terminates because the
-                                    ' segments were linked into a closed ring above.
+                                    ' flagged pSegIsHandled. This terminates because the segments
+                                    ' were linked into a closed ring above and every segment
+                                    ' visited is flagged, short ones included.
                                     While Not CType(actSeg, CBoxBimBaseFunctions.TORTERIOBimRoomOutlineSegment).pSegIsHandled
                                         ' The comparison is strictly greater, so a segment with
                                         ' pDist equal to the threshold counts as short.
@@ -247,6 +248,7 @@ Imports System.Reflection
                                             actSeg = EndSeg.SegmentNext
                                         Else
                                             ' Short segment: no polyline starts here.
+                                            actSeg.pSegIsHandled = True
                                             actSeg = TryCast(actSeg, CBoxBimBaseFunctions.TORTERIOBimRoomOutlineSegment).SegmentNext
                                         End If
                                     End While

@@ -630,9 +630,12 @@ Public Class CBoxBimBaseFunctions
         Friend Function orientationIsClockwise() As Boolean
             Dim tTotalDeflectionAngle As Double = 0.0
             ' Reads AngNext of every segment, so every segment needs SegmentNext set before this
-            ' runs.
+            ' runs. The turn at a segment's end is π - AngNext, counted negative where the ring turns
+            ' right, so a clockwise ring sums to -2π and a counter-clockwise one to 2π.
             For ii As Integer = 0 To pSegs.Count - 1
-                tTotalDeflectionAngle += pSegs(ii).AngNext
+                Dim tTurn As Double = Math.PI - pSegs(ii).AngNext
+                If Math.Sin(pSegs(ii).AngNext2 - pSegs(ii).pDirection) < 0.0 Then tTurn = -tTurn
+                tTotalDeflectionAngle += tTurn
             Next
 
             Return tTotalDeflectionAngle < 0.0
@@ -753,6 +756,7 @@ Public Class CBoxBimBaseFunctions
 
             Dim tStartPnt As New Point2d(SourceEnt.StartPoint.X, SourceEnt.StartPoint.Y)
             Dim tEndPnt As New Point2d(SourceEnt.EndPoint.X, SourceEnt.EndPoint.Y)
+            pPntZ = SourceEnt.StartPoint.Z
             If PrevSegment IsNot Nothing AndAlso PrevSegment.pPnt2.GetDistanceTo(tStartPnt) > PrevSegment.pPnt2.GetDistanceTo(tEndPnt) Then
                 pPnt1 = tEndPnt
                 pPnt2 = tStartPnt
@@ -773,6 +777,7 @@ Public Class CBoxBimBaseFunctions
             MyBase.new()
 
             pPnt1 = SourceEnt.GetPoint2dAt(StartIndex)
+            pPntZ = SourceEnt.Elevation
             If SourceEnt.GetBulgeAt(StartIndex) <> 0.0 Then
                 pBulge = SourceEnt.GetBulgeAt(StartIndex)
                 pIsArc = True
@@ -816,21 +821,21 @@ Public Class CBoxBimBaseFunctions
             End Set
         End Property
         ''' <summary>
-        ''' Angle at pPnt2 between the way back to pPnt1 and the way to the next segment's start. A
+        ''' Angle at pPnt2 between the way back to pPnt1 and the way on to the next segment's end. A
         ''' straight continuation gives an angle of size π, and a square corner one of size π/2.
         ''' SegmentNext must be set; the constructors set only the previous link.
         ''' </summary>
         Friend ReadOnly Property AngNext As Double
             Get
                 Dim tVecPrevAtComm As Vector2d = pPnt2.GetVectorTo(pPnt1)
-                Dim tVecNextAtComm As Vector2d = pPnt2.GetVectorTo(pSegNext.pPnt1)
+                Dim tVecNextAtComm As Vector2d = pPnt2.GetVectorTo(pSegNext.pPnt2)
                 Return tVecPrevAtComm.GetAngleTo(tVecNextAtComm)
             End Get
         End Property
         Friend ReadOnly Property AngPrev As Double
             Get
                 Dim tVecPrevAtComm As Vector2d = pPnt1.GetVectorTo(pPnt2)
-                Dim tVecNextAtComm As Vector2d = pPnt1.GetVectorTo(pSegPrev.pPnt2)
+                Dim tVecNextAtComm As Vector2d = pPnt1.GetVectorTo(pSegPrev.pPnt1)
                 Return tVecPrevAtComm.GetAngleTo(tVecNextAtComm)
             End Get
         End Property

@@ -4,6 +4,7 @@ Imports Teigha.Geometry
 Imports TORTERIO.TORTERIOAcadConn
 Imports Outline = TORTERIO.CBox.CBoxBimBaseFunctions.TORTERIOBimRoomOutline
 Imports Room = TORTERIO.CBox.CBoxBimBaseFunctions.TORTERIOBimRoom
+Imports Segment = TORTERIO.CBox.CBoxBimBaseFunctions.TORTERIOBimRoomOutlineSegment
 
 Public Class OutlineOptimizeTests
     ''' <summary>What executeFunction does after the licence check, the ring linked as it links it; the polylines made.</summary>
@@ -38,6 +39,7 @@ Public Class OutlineOptimizeTests
                     tMade.Add(tSeg.createPline(tr, tMs, tLayerId, tEnd, tOutline))
                     tSeg = tEnd.SegmentNext
                 Else
+                    tSeg.pSegIsHandled = True
                     tSeg = tSeg.SegmentNext
                 End If
             End While
@@ -134,6 +136,32 @@ Public Class OutlineOptimizeTests
             Append(tr, tDoc.Database, NicheRoom(0.125))
             Dim tMade = OptimizeBehindCheck(tDoc, tr, New AcScriptObjects_BIM_OutlineOptimize With {.MaxDistToClean = 0.125})
             Assert.Equal({"0,0>0,6", "0,6>10,6", "10,0>0,0", "10,6>10,0"}, Walls(tMade))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub RingWalk_ClockwiseRingKeepsItsDirection_AllSegmentsShortGivesNone()
+        Dim tDoc As Document = NewDrawing()
+        Using tr As Transaction = tDoc.Database.TransactionManager.StartTransaction
+            ' Clockwise, its bottom wall bowed inward: four left turns and four right turns.
+            Append(tr, tDoc.Database, ClosedPolyline(0, 0, 0, 10, 10, 10, 10, 0, 8, 1, 6, 1.6, 4, 1.6, 2, 1))
+            Assert.Equal({"0,0>0,10", "0,10>10,10", "10,0>8,1", "10,10>10,0", "2,1>0,0", "4,1.6>2,1", "6,1.6>4,1.6", "8,1>6,1.6"}, Walls(OptimizeBehindCheck(tDoc, tr, New AcScriptObjects_BIM_OutlineOptimize)))
+        End Using
+        tDoc = NewDrawing()
+        Using tr As Transaction = tDoc.Database.TransactionManager.StartTransaction
+            Append(tr, tDoc.Database, ClosedPolyline(0, 0, 2, 0, 2, 1, 0, 1))
+            Assert.Empty(OptimizeBehindCheck(tDoc, tr, New AcScriptObjects_BIM_OutlineOptimize With {.MaxDistToClean = 2}))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub createPline_ArcPieceOfARaisedOutline_LiesAtItsLevel()
+        Dim tDoc As Document = NewDrawing()
+        Dim db As Database = tDoc.Database
+        Using tr As Transaction = db.TransactionManager.StartTransaction
+            Dim tArcSeg As New Segment(New Arc(New Point3d(2, 0, 3), 2, 0, Math.PI), Nothing)
+            Dim tId As ObjectId = tArcSeg.createPline(tr, ModelSpace(tr, db), db.Clayer, tArcSeg, New Outline(ClosedPolyline(0, 0, 4, 0, 4, 3)))
+            Assert.Equal(3.0, CType(tId.Open(OpenMode.ForRead), Polyline).Elevation)
         End Using
     End Sub
 
