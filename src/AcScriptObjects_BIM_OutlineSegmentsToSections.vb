@@ -291,6 +291,7 @@ Public Class AcScriptObjects_BIM_OutlineSegmentsToSections
             Dim bCommitTransOK As Boolean = True
             Dim DocumentLock As DocumentLock = Nothing
             Dim myTrans As Transaction = Nothing
+            Dim oSOLIDS_XREF_NEW As New List(Of CBoxBimBaseFunctions.mySOLID)
             Try
                 'lock document/database
                 DocumentLock = AcadDoc.LockDocument()
@@ -301,7 +302,6 @@ Public Class AcScriptObjects_BIM_OutlineSegmentsToSections
 
                 Dim oSOLIDS As New List(Of CBoxBimBaseFunctions.mySOLID)
                 Dim oSOLIDS_Blocks As New List(Of CBoxBimBaseFunctions.mySOLID)
-                Dim oSOLIDS_XREF_NEW As New List(Of CBoxBimBaseFunctions.mySOLID)
 
                 Dim sSourceLayer_Solids As String = pSourceLayer_Solids
                 If String.IsNullOrWhiteSpace(sSourceLayer_Solids) Then
@@ -572,7 +572,7 @@ Public Class AcScriptObjects_BIM_OutlineSegmentsToSections
                     Dim matWCS2UCS As Matrix3d = Matrix3d.Rotation(angUCs, Vector3d.ZAxis, ptOrigin)
                     Dim dbCollExplRes As New Teigha.DatabaseServices.DBObjectCollection
 
-                    Dim iCtRm As Integer = 1
+                    Dim iCtRm As Integer = 0
                     Dim iCtD3 As Integer = 0
                     For Each oRoomCurr As CBoxBimBaseFunctions.TORTERIOBimRoom In oRoomsSorted.Values
                         iCtRm += 1
@@ -597,10 +597,11 @@ Public Class AcScriptObjects_BIM_OutlineSegmentsToSections
                                 ' section line and holds that line plus all its view entities and
                                 ' texts. It is created even when the line yields no view.
                                 dictGrp.SetAt("*", oGrpRmCur)
+                                myTrans.AddNewlyCreatedDBObject(oGrpRmCur, True)
 
                                 'add ObjectId of SecLine to Group
                                 oGrpRmCur.Append(oSecLine.pCurve.ObjectId)
-                                Dim bFoundView As Boolean = True
+                                Dim bFoundView As Boolean = False
 
                                 Dim dbCollExplSec As DBObjectCollection
 
@@ -653,6 +654,7 @@ Public Class AcScriptObjects_BIM_OutlineSegmentsToSections
                                         Dim extEntities As New Extents3d
                                         For Each oEnt As Entity In dbCollExplSec
                                             bFoundViewInRoom = True
+                                            bFoundView = True
                                             oEnt.TransformBy(MatStartSec2World)
                                             oEnt.TransformBy(matRoomOrigin)
                                             oEnt.TransformBy(matProjectUpDown)
@@ -665,7 +667,13 @@ Public Class AcScriptObjects_BIM_OutlineSegmentsToSections
                                             End If
                                             oBlkRecord.AppendEntity(oEnt)
                                             myTrans.AddNewlyCreatedDBObject(oEnt, True)
-                                            extEntities.AddExtents(oEnt.GeometricExtents)
+                                            ' A new Extents3d holds the origin, so the first
+                                            ' entity's extents start the measure.
+                                            If oEnt Is dbCollExplSec(0) Then
+                                                extEntities = oEnt.GeometricExtents
+                                            Else
+                                                extEntities.AddExtents(oEnt.GeometricExtents)
+                                            End If
                                             oGrpRmCur.Append(oEnt.ObjectId)
                                             dbCollExplRes.Add(oEnt)
                                         Next
@@ -693,10 +701,9 @@ Public Class AcScriptObjects_BIM_OutlineSegmentsToSections
                                     End If
                                     iSub += 1
                                 Loop Until iSub > 1
-                                ' bFoundViewInRoom stays True for the rest of the room once any
-                                ' segment produced a view. Later segments without entities still
-                                ' get an index text and move ptDrop on by 0 + 100.
-                                If bFoundViewInRoom Then
+                                ' Only a segment that produced a view gets an index text and
+                                ' moves ptDrop on.
+                                If bFoundView Then
                                     Dim oTxtIdx As New Teigha.DatabaseServices.DBText
                                     oTxtIdx.LayerId = objID_Layer_Result_Txt
                                     oTxtIdx.Height = 5
@@ -759,15 +766,6 @@ Public Class AcScriptObjects_BIM_OutlineSegmentsToSections
 
                 End If
 
-                ' The exploded block solids are owned here, not by the database. They are disposed
-                ' only after every view has been created from them, whether or not the transaction
-                ' is committed.
-                If Not oSOLIDS_XREF_NEW Is Nothing Then
-                    For Each oSolidCurr As CBoxBimBaseFunctions.mySOLID In oSOLIDS_XREF_NEW
-                        oSolidCurr.get3DSolid.Dispose()
-                    Next
-                End If
-
                 ' Nothing is written unless every step succeeded. A cancelled point pick, an empty
                 ' selection or a missing room leaves the drawing unchanged because the transaction
                 ' is only disposed. bResult still stays True in these cases.
@@ -785,6 +783,14 @@ Public Class AcScriptObjects_BIM_OutlineSegmentsToSections
                 End If
                 bResult = False
             Finally
+                ' The exploded block solids are owned here, not by the database. They are disposed
+                ' only after every view has been created from them, whether or not the transaction
+                ' is committed, and after an error as well.
+                If Not oSOLIDS_XREF_NEW Is Nothing Then
+                    For Each oSolidCurr As CBoxBimBaseFunctions.mySOLID In oSOLIDS_XREF_NEW
+                        oSolidCurr.get3DSolid.Dispose()
+                    Next
+                End If
                 If Not myTrans Is Nothing Then
                     myTrans.Dispose()
                     myTrans = Nothing

@@ -192,6 +192,8 @@ Public Class CBoxBimBaseFunctions
                                             If CBoxToolsCAD.isStringPartOfList(tExpEnt.Layer, LayerFilterList, False) Then
                                                 Dim tSolidObj As New mySOLID(CType(tExpEnt, Solid3d), tXRefBlRef)
                                                 tSolids.Add(tSolidObj)
+                                            Else
+                                                tExpEnt.Dispose()
                                             End If
                                         End If
                                     Next
@@ -213,8 +215,8 @@ Public Class CBoxBimBaseFunctions
     End Function
     ''' <summary>
     ''' Explodes nested block references recursively, depth first, and returns only the Solid3d
-    ''' pieces; everything else is dropped. Any exception ends the explode silently and returns the
-    ''' pieces gathered so far. The returned objects are not database-resident.
+    ''' pieces; everything else is disposed. Any exception is logged and ends the explode, returning
+    ''' the pieces gathered so far. The returned objects are not database-resident.
     ''' </summary>
     Private Shared Function explodeBlRef(ByRef BlRef As BlockReference) As DBObjectCollection
         Dim tObjs As New DBObjectCollection
@@ -233,12 +235,20 @@ Public Class CBoxBimBaseFunctions
                                 tObjs.Add(tSubEnt)
                             Next
                         End If
+                        tEnt.Dispose()
                     ElseIf tEnt.GetType.Equals(GetType(Solid3d)) Then
                         tObjs.Add(tEnt)
+                    Else
+                        tEnt.Dispose()
                     End If
                 Next
             End If
         Catch ex As Exception
+            If CBoxBase.LanguageCodeShort.ToUpper.StartsWith("DE") Then
+                TORTERIOMessaging.MessageAdd2("Fehler beim Auflösen eines Blocks, seine 3D-Solids fehlen.", ex, TORTERIOMessaging.MsgTypes.Err, False, Nothing)
+            Else
+                TORTERIOMessaging.MessageAdd2("Error exploding a block, its 3D solids are missing.", ex, TORTERIOMessaging.MsgTypes.Err, False, Nothing)
+            End If
         End Try
 
         Return tObjs
@@ -973,8 +983,9 @@ Public Class CBoxBimBaseFunctions
                         ' 256 is ByLayer: the clone gets its layer's colour set explicitly, while
                         ' room solids keep ByLayer.
                         If pSolid.ColorIndex = 256 Then ' Color by Layer
-                            Dim tLayTRec As LayerTableRecord = pSolid.LayerId.Open(OpenMode.ForRead)
-                            pSolid.Color = tLayTRec.Color
+                            Using tLayTRec As LayerTableRecord = pSolid.LayerId.Open(OpenMode.ForRead)
+                                pSolid.Color = tLayTRec.Color
+                            End Using
                         End If
                     End If
                 Else
@@ -1110,7 +1121,7 @@ Public Class CBoxBimBaseFunctions
         Public Shared Function createSectionItems(ByRef TrAct As Transaction, ByRef Space As BlockTableRecord, ByVal Pnt1 As Point3d, ByVal Pnt2 As Point3d, ByVal Zmin As Double, ByVal Zmax As Double, ByVal WidthO As Double, ByVal WidthI As Double, ByRef SourceItems As DBObjectCollection, ByVal includeHatches As Boolean) As DBObjectCollection
             Dim tItems As New DBObjectCollection
 
-            Dim tSection As Section
+            Dim tSection As Section = Nothing
             If SourceItems IsNot Nothing AndAlso SourceItems.Count > 0 Then
                 Try
                     '*** create section with state SectionState.Volume:
@@ -1177,16 +1188,16 @@ Public Class CBoxBimBaseFunctions
                             End Try
                         End Try
                     Next
-
-                    ' Reached once every solid is processed; per-solid errors are caught inside
-                    ' the loop and do not skip the erase.
-                    tSection.Erase()
                 Catch ex As Exception
                     If CBoxBase.LanguageCodeShort.ToUpper.StartsWith("DE") Then
                         TORTERIOMessaging.MessageAdd2("Fehler bei Schnitt-/Ansichtserstellung.", ex, TORTERIOMessaging.MsgTypes.Err, False, Nothing)
                     Else
                         TORTERIOMessaging.MessageAdd2("Error during creation of section/view.", ex, TORTERIOMessaging.MsgTypes.Err, False, Nothing)
                     End If
+                Finally
+                    ' The temporary section is erased after every solid is processed, and after an
+                    ' error as well.
+                    If tSection IsNot Nothing Then tSection.Erase()
                 End Try
             End If
 
