@@ -220,25 +220,23 @@ Imports System.Reflection
                                     ' Segments(0).
                                     Dim longestSeg As CBoxBimBaseFunctions.TORTERIOBimRoomOutlineSegment = actualRoomOL.findLongestSegment
                                     Dim actSeg As CBoxBimBaseFunctions.TORTERIOBimRoomOutlineSegment = longestSeg
-                                    Dim SegIsHandledOverflow As Boolean = False
                                     ' Follows SegmentNext around the ring, wrapping over the
                                     ' closing segment, and stops at the first segment already
                                     ' flagged pSegIsHandled. This terminates because the segments
                                     ' were linked into a closed ring above and every segment
                                     ' visited is flagged, short ones included.
-                                    While Not CType(actSeg, CBoxBimBaseFunctions.TORTERIOBimRoomOutlineSegment).pSegIsHandled
+                                    While Not actSeg.pSegIsHandled
                                         ' The comparison is strictly greater, so a segment with
                                         ' pDist equal to the threshold counts as short.
-                                        If CType(actSeg, CBoxBimBaseFunctions.TORTERIOBimRoomOutlineSegment).pDist > Me.MaxDistToClean Then
+                                        If actSeg.pDist > Me.MaxDistToClean Then
                                             'Markieren für polyline
-                                            Dim actSEg_casted As CBoxBimBaseFunctions.TORTERIOBimRoomOutlineSegment = CType(actSeg, CBoxBimBaseFunctions.TORTERIOBimRoomOutlineSegment)
                                             ' Finds the last segment of the wall run that starts
                                             ' here, using the length threshold and the deflection
                                             ' tolerance.
-                                            Dim EndSeg As CBoxBimBaseFunctions.TORTERIOBimRoomOutlineSegment = actualRoomOL.findEndSegment(actSeg_casted, pMaxDistToClean, pMaxDeflectionAngRad)
+                                            Dim EndSeg As CBoxBimBaseFunctions.TORTERIOBimRoomOutlineSegment = actualRoomOL.findEndSegment(actSeg, pMaxDistToClean, pMaxDeflectionAngRad)
 
                                             'Polyline zeichnen
-                                            Dim P1 As Teigha.DatabaseServices.ObjectId = actSeg_casted.createPline(acTrans, acMSpaceTblRcd, DestLayerId, EndSeg, actualRoomOL)
+                                            actSeg.createPline(acTrans, acMSpaceTblRcd, DestLayerId, EndSeg, actualRoomOL)
                                             ' Counts polylines drawn, one per wall run, not one
                                             ' per room.
                                             CntOutlinesCreated += 1
@@ -249,7 +247,7 @@ Imports System.Reflection
                                         Else
                                             ' Short segment: no polyline starts here.
                                             actSeg.pSegIsHandled = True
-                                            actSeg = TryCast(actSeg, CBoxBimBaseFunctions.TORTERIOBimRoomOutlineSegment).SegmentNext
+                                            actSeg = actSeg.SegmentNext
                                         End If
                                     End While
                                 Next
