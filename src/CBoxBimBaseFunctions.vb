@@ -411,9 +411,9 @@ Public Class CBoxBimBaseFunctions
                 ' Sections the solid with a horizontal plane through (0, 0, Zmin), the lowest Z of
                 ' its extents.
                 Dim tZLevel As Double = tSolid.GeometricExtents.MinPoint.Z
-                Dim tPosPLane As New Point3d(0, 0, tZLevel)
+                Dim tPosPlane As New Point3d(0, 0, tZLevel)
                 Dim tNormPlane As Vector3d = Vector3d.ZAxis
-                Dim tReg As Region = tSolid.GetSection(New Plane(tPosPLane, tNormPlane))
+                Dim tReg As Region = tSolid.GetSection(New Plane(tPosPlane, tNormPlane))
 
                 tReg.LayerId = DestLayID
                 DestSpace.AppendEntity(tReg)
@@ -553,7 +553,7 @@ Public Class CBoxBimBaseFunctions
                     ' Pieces of length 0.0001 or less are dropped and do not become tPrevSeg, so
                     ' the next piece is oriented against the last kept one. Keys stay contiguous
                     ' from 0, which reorientToClockwise relies on.
-                    If tNewSeg.pDist > 0.0001 Then
+                    If tNewSeg.pDist > TORTERIOBimRoomOutlineSegment.minDistTolerance Then
                         pSegs.Add(tIndex, tNewSeg)
                         tNewSeg.pSegIndex = tIndex
                         tIndex += 1
@@ -561,7 +561,7 @@ Public Class CBoxBimBaseFunctions
                     End If
                 ElseIf tObj.GetType.Equals(GetType(Arc)) Then
                     Dim tNewSeg As New TORTERIOBimRoomOutlineSegment(CType(tObj, Arc), tPrevSeg)
-                    If tNewSeg.pDist > 0.0001 Then
+                    If tNewSeg.pDist > TORTERIOBimRoomOutlineSegment.minDistTolerance Then
                         pSegs.Add(tIndex, tNewSeg)
                         tNewSeg.pSegIndex = tIndex
                         tIndex += 1
@@ -593,7 +593,7 @@ Public Class CBoxBimBaseFunctions
             ' length 0 and is dropped.
             For ii As Integer = 0 To SourceEnt.NumberOfVertices - 1
                 Dim tNewSeg As New TORTERIOBimRoomOutlineSegment(SourceEnt, ii, tPrevSeg)
-                If tNewSeg.pDist > 0.0001 Then
+                If tNewSeg.pDist > TORTERIOBimRoomOutlineSegment.minDistTolerance Then
                     pSegs.Add(tIndex, tNewSeg)
                     tNewSeg.pSegIndex = tIndex
                     tIndex += 1
@@ -1056,7 +1056,7 @@ Public Class CBoxBimBaseFunctions
                 Return pRoomObj
             End Get
         End Property
-        Friend ReadOnly Property RoomOutlineSegmentCurce As Curve
+        Friend ReadOnly Property RoomOutlineSegmentCurve As Curve
             Get
                 Return pCurve
             End Get
@@ -1128,7 +1128,6 @@ Public Class CBoxBimBaseFunctions
                     tSection = createSection_VOLUME(TrAct, Space, Pnt1, Pnt2, Zmin, Zmax, WidthO, WidthI)
 
                     For Each tSolid As Solid3d In SourceItems
-                        Dim tLayer As String = tSolid.Layer.ToUpper
                         Dim tHatches, tInter, tBack, tNeverHidden, tTangent As Array
                         tHatches = Nothing : tInter = Nothing : tBack = Nothing : tNeverHidden = Nothing : tTangent = Nothing
 
@@ -1206,8 +1205,6 @@ Public Class CBoxBimBaseFunctions
         Private Shared Function createSection_PLANE(ByRef TrAct As Teigha.DatabaseServices.Transaction, ByRef Space As BlockTableRecord, ByVal Pnt1 As Point3d, ByVal Pnt2 As Point3d) As Section
             Dim tSection As Section = Nothing
 
-            Dim tPln1 As New Plane(Point3d.Origin, Vector3d.YAxis)
-
             Dim tPntColl As New Point3dCollection(New Point3d() {Pnt1, Pnt2})
             tSection = New Section(tPntColl, Vector3d.ZAxis)
 
@@ -1252,8 +1249,6 @@ Public Class CBoxBimBaseFunctions
             ' tangency lines shown.
             tSectionSts.CurrentSectionType = SectionType.Section2d
 
-            Dim tLoc1_0 As New Point3d(Pnt1.X, Pnt1.Y, 0.0)
-            Dim tLoc2_0 As New Point3d(Pnt2.X, Pnt2.Y, 0.0)
             Dim tAng As Double = tLoc1.GetVectorTo(tLoc2).AngleOnPlane(New Plane)
             ' Four corners at Zmin: the line offset by WidthO + tOffset to one side and by WidthI
             ' + tOffset to the other, so WidthO 0.5 gives 0.501.
