@@ -192,7 +192,7 @@ Public Class AcScriptObjects_BIM_OutlineSegmentsToSections
         Set(value As String)
             ' A name with a disallowed character is rejected with a message and the previous name
             ' is kept.
-            If Not value.Trim.IndexOfAny(CType(CBoxToolsCAD.CBoxConstants.DisallowedCharForNAMES, Char())) < 0 Then
+            If Not value.Trim.IndexOfAny(CBoxToolsCAD.CBoxConstants.DisallowedCharForNAMES) < 0 Then
                 If LanguageCodeShort.ToUpper.StartsWith("DE") Then
                     MsgBox("Dest Layername enthält ungültige Zeichen (unzulässig: '" & CBoxToolsCAD.CBoxConstants.DisallowedCharForNAMES & "').", MsgBoxStyle.OkOnly)
                 Else
@@ -291,7 +291,7 @@ Public Class AcScriptObjects_BIM_OutlineSegmentsToSections
             Dim bCommitTransOK As Boolean = True
             Dim DocumentLock As DocumentLock = Nothing
             Dim myTrans As Transaction = Nothing
-            Dim oSOLIDS_XREF_NEW As New List(Of CBoxBimBaseFunctions.mySOLID)
+            Dim oSOLIDS_Blocks As New List(Of CBoxBimBaseFunctions.mySOLID)
             Try
                 'lock document/database
                 DocumentLock = AcadDoc.LockDocument()
@@ -301,7 +301,6 @@ Public Class AcScriptObjects_BIM_OutlineSegmentsToSections
                 Dim RoomObjects As Dictionary(Of String, CBoxBimBaseFunctions.TORTERIOBimRoom) = Nothing
 
                 Dim oSOLIDS As New List(Of CBoxBimBaseFunctions.mySOLID)
-                Dim oSOLIDS_Blocks As New List(Of CBoxBimBaseFunctions.mySOLID)
 
                 Dim sSourceLayer_Solids As String = pSourceLayer_Solids
                 If String.IsNullOrWhiteSpace(sSourceLayer_Solids) Then
@@ -368,7 +367,7 @@ Public Class AcScriptObjects_BIM_OutlineSegmentsToSections
                 If bCommitTransOK Then
 
                     ' Section lines are found by their extended data app name, not by layer.
-                    AcObjIDs_SectionLine = TORTERIO.TORTERIOAcadConn.TORTERIOAcTools.getSelectionObjIDs_ByEEDAppName(AcadDoc.Editor, "TORTERIOBimRoom")
+                    AcObjIDs_SectionLine = TORTERIO.TORTERIOAcadConn.TORTERIOAcTools.getSelectionObjIDs_ByEEDAppName(AcadDoc.Editor, CBoxBimBaseFunctions.TORTERIOBimRoom.EEDAppName)
                     If Not AcObjIDs_SectionLine Is Nothing AndAlso AcObjIDs_SectionLine.Count > 0 Then
                     Else
                         If LanguageCodeShort.ToUpper.StartsWith("DE") Then
@@ -419,7 +418,7 @@ Public Class AcScriptObjects_BIM_OutlineSegmentsToSections
                                     ' Explode yields new entities that are not in the database.
                                     ' Only direct Solid3d children are kept, and nested block
                                     ' references and all other types are disposed at once. The
-                                    ' kept solids are also listed in oSOLIDS_XREF_NEW so they are
+                                    ' kept solids are also listed in oSOLIDS_Blocks so they are
                                     ' disposed after the views are built.
                                     myBlkRef.Explode(objCol)
                                     For Each ObjectSUB As Entity In objCol
@@ -429,7 +428,7 @@ Public Class AcScriptObjects_BIM_OutlineSegmentsToSections
                                             If ObjectSUB.ColorIndex = 0 Then ObjectSUB.Color = myBlkRef.Color
                                             Dim my3DSolid As New CBoxBimBaseFunctions.mySOLID(CType(ObjectSUB, Solid3d))
                                             oSOLIDS.Add(my3DSolid)
-                                            oSOLIDS_XREF_NEW.Add(my3DSolid)
+                                            oSOLIDS_Blocks.Add(my3DSolid)
                                         Else
                                             ObjectSUB.Dispose()
                                         End If
@@ -457,8 +456,7 @@ Public Class AcScriptObjects_BIM_OutlineSegmentsToSections
                         If objID.IsValid AndAlso (Not objID.IsErased) Then
                             Dim curveSectLine As Curve = TryCast(myTrans.GetObject(objID, OpenMode.ForRead), Curve)
                             If Not curveSectLine Is Nothing Then
-                                Dim oAcEnt As Entity = curveSectLine
-                                Dim myRoom As CBoxBimBaseFunctions.TORTERIOBimRoom = CBoxBimBaseFunctions.TORTERIOBimRoom.getRoomObjectByEED(oAcEnt)
+                                Dim myRoom As CBoxBimBaseFunctions.TORTERIOBimRoom = CBoxBimBaseFunctions.TORTERIOBimRoom.getRoomObjectByEED(curveSectLine)
                                 If Not myRoom Is Nothing Then
                                     ' Only the first room with the same Key receives the curve.
                                     ' Curves whose EED gives no room, or a room not in
@@ -491,9 +489,6 @@ Public Class AcScriptObjects_BIM_OutlineSegmentsToSections
                     For Each oSOLID As CBoxBimBaseFunctions.mySOLID In oSOLIDS
 
                         Dim distToSec_curr As Double = Double.MaxValue
-                        Dim distToSec_curr_min As Double = Double.MaxValue
-                        Dim oSecLnCurrMinA As CBoxBimBaseFunctions.myLineSegment = Nothing
-                        Dim oSecLnCurrMinB As CBoxBimBaseFunctions.myLineSegment = Nothing
 
                         For Each oRoomCurr As CBoxBimBaseFunctions.TORTERIOBimRoom In RoomObjects.Values
                             'now check whether outline of RoomCurr is 'near' by SolidCurr
@@ -518,7 +513,6 @@ Public Class AcScriptObjects_BIM_OutlineSegmentsToSections
                                             If distToSec_curr > DistTo3DObjectsAO AndAlso distToSec_curr <= DistTo3DObjectsBO Then
                                                 oSecLine.addSolidObjsToViewB(oSOLID)
                                             End If
-                                            Dim bStopOK As Boolean = False
                                             If distToSec_curr <= DistTo3DObjectsAO Then
                                                 oSecLine.addSolidObjsToViewA(oSOLID)
                                             End If
@@ -526,7 +520,6 @@ Public Class AcScriptObjects_BIM_OutlineSegmentsToSections
                                             If distToSec_curr > DistTo3DObjectsAI AndAlso distToSec_curr <= DistTo3DObjectsBI Then
                                                 oSecLine.addSolidObjsToViewB(oSOLID)
                                             End If
-                                            Dim bStopOK As Boolean = False
                                             If distToSec_curr <= DistTo3DObjectsAI Then
                                                 oSecLine.addSolidObjsToViewA(oSOLID)
                                             End If
@@ -535,7 +528,6 @@ Public Class AcScriptObjects_BIM_OutlineSegmentsToSections
                                 Next
                             End If
                         Next
-                        Dim bTest As Boolean = False
 
                     Next
 
@@ -632,11 +624,11 @@ Public Class AcScriptObjects_BIM_OutlineSegmentsToSections
                                 ' distances. Both passes use the same ptDrop, so the A and B
                                 ' results of one segment are placed at the same position.
                                 Do
-                                    Dim InObjsCurrA As DBObjectCollection = oSecLine.getSolidsA
+                                    Dim InObjsCurr As DBObjectCollection = oSecLine.getSolidsA
                                     Dim iSideDist_Inside As Double = pDistTo3DObjectsAI
                                     Dim iSideDist_Outside As Double = pDistTo3DObjectsAO
                                     If iSub = 1 Then
-                                        InObjsCurrA = oSecLine.getSolidsB
+                                        InObjsCurr = oSecLine.getSolidsB
                                         iSideDist_Inside = pDistTo3DObjectsBI
                                         iSideDist_Outside = pDistTo3DObjectsBO
                                     End If
@@ -644,11 +636,11 @@ Public Class AcScriptObjects_BIM_OutlineSegmentsToSections
                                     ' The outside distance is passed before the inside distance.
                                     ' The returned entities are transformed and appended to model
                                     ' space below.
-                                    dbCollExplSec = CBoxBimBaseFunctions.TORTERIOSection.createSectionItems(myTrans, oBlkRecord, oSecLine.SegStartPoint, oSecLine.SegEndPoint, oRoomCurr.Zmin, oRoomCurr.Zmax, iSideDist_Outside, iSideDist_Inside, InObjsCurrA, False)
+                                    dbCollExplSec = CBoxBimBaseFunctions.TORTERIOSection.createSectionItems(myTrans, oBlkRecord, oSecLine.SegStartPoint, oSecLine.SegEndPoint, oRoomCurr.Zmin, oRoomCurr.Zmax, iSideDist_Outside, iSideDist_Inside, InObjsCurr, False)
                                     If Not dbCollExplSec Is Nothing AndAlso dbCollExplSec.Count > 0 Then
                                         ' This counts the solids handed to each pass that produced
                                         ' entities, for the progress message only.
-                                        iCtD3 += InObjsCurrA.Count
+                                        iCtD3 += InObjsCurr.Count
 
                                         'now move view to the right, just below the last view/section
                                         Dim extEntities As New Extents3d
@@ -786,8 +778,8 @@ Public Class AcScriptObjects_BIM_OutlineSegmentsToSections
                 ' The exploded block solids are owned here, not by the database. They are disposed
                 ' only after every view has been created from them, whether or not the transaction
                 ' is committed, and after an error as well.
-                If Not oSOLIDS_XREF_NEW Is Nothing Then
-                    For Each oSolidCurr As CBoxBimBaseFunctions.mySOLID In oSOLIDS_XREF_NEW
+                If Not oSOLIDS_Blocks Is Nothing Then
+                    For Each oSolidCurr As CBoxBimBaseFunctions.mySOLID In oSOLIDS_Blocks
                         oSolidCurr.get3DSolid.Dispose()
                     Next
                 End If
