@@ -14,8 +14,8 @@ Imports System.Reflection
     ''' </summary>
     Private pDestLayer As String = ""
     ''' <summary>
-    ''' In the shown code this only decides whether the EED app name is registered before outlines
-    ''' are created. The property grid shows it read-only, so users cannot toggle it there.
+    ''' Decides only whether the EED app name is registered before outlines are created. The
+    ''' property grid shows it read-only, so users cannot toggle it there.
     ''' </summary>
     Private pSaveRoomDataAsEED As Boolean = True
     ''' <summary>
